@@ -1,6 +1,8 @@
 Imports System.IO.Ports
 Module Communication
 
+    Public USBComPort As String
+
     ''' <summary>
     ''' Returns the reply from its error code byte on, or Nothing after a message box on any
     ''' failure.
@@ -62,7 +64,7 @@ Module Communication
             End If
             Dim crc(1) As Byte
             comPort.Read(crc, 0, 2)
-            If BitConverter.ToUInt16(crc, 0) <> BitConverter.ToUInt16(fnCRC(reply, 0, 0), 0) Then
+            If BitConverter.ToUInt16(crc, 0) <> BitConverter.ToUInt16(fnCRC(reply, 0, reply.Length), 0) Then
                 MsgBox("CRC error")
                 Return Nothing
             End If
@@ -96,6 +98,18 @@ Module Communication
             Return False
         End If
         Return True
+    End Function
+
+    ''' <summary>The CRC-16/CCITT (polynomial 1021h, start FFFFh) of count bytes from offset.</summary>
+    Public Function fnCRC(ByVal data As Byte(), ByVal offset As Integer, ByVal count As Integer) As Byte()
+        Dim crc As Integer = &HFFFF
+        For i = offset To offset + count - 1
+            crc = crc Xor (CInt(data(i)) << 8)
+            For bit = 1 To 8
+                crc = If((crc And &H8000) <> 0, (crc << 1) Xor &H1021, crc << 1) And &HFFFF
+            Next
+        Next
+        Return BitConverter.GetBytes(CUShort(crc))
     End Function
 
 End Module
