@@ -50,7 +50,9 @@ Module Communication
             ' Holds replySize + 1 bytes, with the length byte kept at index 0.
             Dim reply(replySize) As Byte
             reply(0) = replySize    ' The first byte of the message
-            comPort.Read(reply, 1, replySize)
+            For i = 1 To replySize
+                reply(i) = comPort.ReadByte()
+            Next
             Dim replyCommand As Byte = reply(1)
             If command <> replyCommand Then
                 ' check that it is the same command as the one issued previously. 
@@ -63,7 +65,8 @@ Module Communication
                 Return Nothing
             End If
             Dim crc(1) As Byte
-            comPort.Read(crc, 0, 2)
+            crc(0) = comPort.ReadByte()
+            crc(1) = comPort.ReadByte()
             If BitConverter.ToUInt16(crc, 0) <> BitConverter.ToUInt16(fnCRC(reply, 0, reply.Length), 0) Then
                 MsgBox("CRC error")
                 Return Nothing
@@ -100,7 +103,7 @@ Module Communication
         Return True
     End Function
 
-    ''' <summary>The CRC-16/CCITT (polynomial 1021h, start FFFFh) of count bytes from offset.</summary>
+    ''' <summary>The CRC-16/CCITT of count bytes from offset.</summary>
     Public Function fnCRC(ByVal data As Byte(), ByVal offset As Integer, ByVal count As Integer) As Byte()
         Dim crc As Integer = &HFFFF
         For i = offset To offset + count - 1

@@ -29,7 +29,10 @@ Module Reader
                 File.WriteAllLines(args(1), blocks.Select(Function(b) b.Key & " " & b.Value))
             End If
             Dim reply = If(code = 0, New Byte() {2, command, 0}, New Byte() {3, command, code, command})
-            line.Write(New Byte() {&H56}.Concat(reply).Concat(fnCRC(reply, 0, reply.Length)).ToArray(), 0, reply.Length + 3)
+            For Each b In New Byte() {&H56}.Concat(reply).Concat(fnCRC(reply, 0, reply.Length))
+                Threading.Thread.Sleep(9)
+                line.Write({b}, 0, 1)
+            Next
         Loop
     End Sub
 
