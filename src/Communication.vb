@@ -35,8 +35,7 @@ Module Communication
 
             ' No reply is read for command F0; the zeroed 3-byte array makes callers see success.
             If command = &HF0 Then
-                Dim tmp1(2) As Byte
-                Return tmp1
+                Return New Byte(2) {}
             End If
 
             ' Process the reply 
