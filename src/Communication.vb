@@ -88,15 +88,15 @@ Module Communication
     ''' needs at least 32 bytes.
     ''' </summary>
     Public Function ConfigureReaderBlock(ByVal block As Byte, ByVal data As Byte(), comPort As SerialPort) As Boolean
-        Dim tmp4(32) As Byte
-        tmp4(0) = block
-        Buffer.BlockCopy(data, 0, tmp4, 1, 32)
-        Dim tmp5 = ExchangeMessage(2, tmp4, comPort)
-        If tmp5 Is Nothing OrElse tmp5(0) <> 0 Then
+        Dim blockData(32) As Byte
+        blockData(0) = block
+        Buffer.BlockCopy(data, 0, blockData, 1, 32)
+        Dim reply = ExchangeMessage(2, blockData, comPort)
+        If reply Is Nothing OrElse reply(0) <> 0 Then
             Return False
         End If
-        tmp5 = ExchangeMessage(4, New Byte() {}, comPort)
-        If tmp5 Is Nothing OrElse tmp5(0) <> 0 Then
+        reply = ExchangeMessage(4, New Byte() {}, comPort)
+        If reply Is Nothing OrElse reply(0) <> 0 Then
             Return False
         End If
         Return True
